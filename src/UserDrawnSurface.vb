@@ -174,12 +174,12 @@ Public Class UserDrawnSurface
                 'Exception in the render event. 
                 If BugStop_ShowError(ex) Then
                     ' Both branches write into the buffer through the Graphics property, not into
-                    ' e.Graphics, so their output shows when the buffer is next copied to the
-                    ' screen.
+                    ' e.Graphics, so the buffer is copied to the screen after them.
                     DrawError(Me.Graphics, ex.Message)
                 Else
                     Me.Graphics.Clear(Me.BackColor)
                 End If
+                RenderSelf(e.Graphics)
             End Try
         End If
     End Sub

@@ -2086,6 +2086,19 @@ Public Module modCommon
 
 #End Region
 
+#Region "Errors"
+
+    ''' <summary>
+    ''' Reports an exception caught in paint code on the console; True asks the caller to show the
+    ''' message in the control.
+    ''' </summary>
+    Public Function BugStop_ShowError(ex As Exception) As Boolean
+        Console.WriteLine(ex.ToString)
+        Return True
+    End Function
+
+#End Region
+
 #Region "Types"
 
     ''' <summary>
