@@ -34,6 +34,8 @@ Public Class ObjectCache
     ''' </summary>
     Public Sub New(Optional ByVal CacheNothingObjects As Boolean = False, Optional ByVal ThrowErrorOnInvalidKey As Boolean = True)
         hshCache = New Hashtable
+        boolCacheNothingObjects = CacheNothingObjects
+        boolThrowErrorOnInvalidKey = ThrowErrorOnInvalidKey
     End Sub
 #End Region
 
