@@ -388,9 +388,33 @@ Public Class UserDrawnButton
                     DrawGlass_Focus(Graphics, New RectangleF(0, 0, Width, Height), udtGlassShape, SystemColors.ActiveCaption)
                 End If
 
-            Case Style.Flat
+            ' Flat fills the face with BackColor, lighter when Hot and darker when Pressed, inside a
+            ' one-pixel border darker than BackColor, and follows the System rules for HideNormal.
+            ' FlatTool always hides its Normal and Disabled faces unless focused with DrawFocus on,
+            ' as ToolButton keeps a focused Normal face.
+            Case Style.Flat, Style.FlatTool
 
-            Case Style.FlatTool
+                Dim HideFace As Boolean = boolHideNormal
+                If udtStyle = Style.FlatTool Then HideFace = Not (boolDrawFocus AndAlso Focused)
+                If HideFace AndAlso (ButtonState = VisualStyles.PushButtonState.Normal OrElse ButtonState = VisualStyles.PushButtonState.Disabled) Then
+                    DrawParentBackground(Graphics, New Rectangle(0, 0, Width, Height), Me)
+                Else
+                    Select Case ButtonState
+                        Case VisualStyles.PushButtonState.Hot
+                            Graphics.Clear(Color_Lerp(BackColor, Color.White, 0.2!, True))
+                        Case VisualStyles.PushButtonState.Pressed
+                            Graphics.Clear(Color_Lerp(BackColor, Color.Black, 0.2!, True))
+                        Case Else
+                            Graphics.Clear(BackColor)
+                    End Select
+                    Graphics.DrawRectangle(New Pen(Color_Lerp(BackColor, Color.Black, 0.3!, True)), 0, 0, Width - 1, Height - 1)
+                End If
+                DrawButtonText(Graphics, New Rectangle(2, 2, Width - 4, Height - 4), ForeColor, Me.Font, Me.Text, ButtonState, ShowKeyboardCues, False, BackgroundImage)
+                RaiseEvent RenderButtonState(Me, Graphics, ButtonState, Focused)
+                Graphics.ResetTransform()
+                If boolDrawFocus AndAlso Focused Then
+                    DrawButtonFocus(Graphics, New Rectangle(0, 0, Width, Height), BackColor)
+                End If
 
             ' Plastic follows the System rules for HideNormal, draws the face with DrawPlastic,
             ' then the text and handlers, and puts the focus cue on top. UpdateRegion clips the

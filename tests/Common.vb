@@ -50,4 +50,27 @@ Module Common
         Assert.True(Near, "expected " & Expected.ToString & ", got " & Actual.ToString)
     End Sub
 
+
+    ''' <summary>
+    ''' Calls a control's protected input method, as Windows Forms does for real input.
+    ''' </summary>
+    Sub Fire(Control As Control, Method As String, e As EventArgs)
+        GetType(Control).GetMethod(Method, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Control, New Object() {e})
+        Pump(Milliseconds:=50)
+    End Sub
+
+    ''' <summary>
+    ''' How many pixels of Area are nearer to Target than Tolerance on every channel.
+    ''' </summary>
+    Function CountNear(Bmp As Bitmap, Area As Rectangle, Target As Color, Optional Tolerance As Integer = 40) As Integer
+        Dim Count As Integer
+        For x As Integer = Area.Left To Area.Right - 1
+            For y As Integer = Area.Top To Area.Bottom - 1
+                Dim c As Color = Bmp.GetPixel(x, y)
+                If Math.Abs(CInt(c.R) - Target.R) < Tolerance AndAlso Math.Abs(CInt(c.G) - Target.G) < Tolerance AndAlso Math.Abs(CInt(c.B) - Target.B) < Tolerance Then Count += 1
+            Next
+        Next
+        Return Count
+    End Function
+
 End Module
