@@ -117,15 +117,16 @@ Public Class UserDrawnContainer
             Result.Result = objWork.Result
         Catch ex As ThreadAbortException
             ' ResetAbort stops the abort raised by Worker_Cancel(True) from being rethrown at the
-            ' end of this block, so the method can still finish and set e.Result.
+            ' end of this block, so the method can still finish and set e.Result. e.Cancel stays
+            ' False, since the worker drops e.Result of a cancelled run; Worker_Cancel has already
+            ' set CancellationPending, which marks the result Cancelled below.
             Threading.Thread.ResetAbort()
-            e.Cancel = True
         Catch ex As Exception
             Result.ex = ex
         End Try
         ' Cancelled is True whenever a cancel was requested, even if the handler finished its work
         ' normally.
-        Result.Cancelled = Worker.CancellationPending OrElse e.Cancel
+        Result.Cancelled = Worker.CancellationPending
         e.Result = Result
         objWork = Nothing
         thdWorker = Nothing
