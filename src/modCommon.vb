@@ -763,7 +763,7 @@ Public Module modCommon
             End If
 
             ' Bottom Right
-            If Margins.Left > 0 AndAlso Margins.Top > 0 Then
+            If Margins.Right > 0 AndAlso Margins.Bottom > 0 Then
                 If Fade = 1 Then
                     .DrawImage(img, New Rectangle(Bounds.X + Bounds.Width - Margins.Right, Bounds.Y + Bounds.Height - Margins.Bottom, Margins.Right, Margins.Bottom), img.Width - Margins.Right, img.Height - Margins.Bottom, Margins.Right, Margins.Bottom, GraphicsUnit.Pixel)
                 Else
