@@ -101,11 +101,7 @@ Public Class ButtonLookTests
             Assert.True(CountNear(Shown(Button), New Rectangle(2, 2, 76, 26), Color.Red, 60) > 30, "font")
             Button.BackColor = Color.Yellow
             AssertColor(Color.Yellow, Shown(Button).GetPixel(4, 4))
-            Dim Icon As New Bitmap(16, 16)
-            Using g As Graphics = Graphics.FromImage(Icon)
-                g.Clear(Color.Lime)
-            End Using
-            Button.BackgroundImage = Icon
+            Button.BackgroundImage = Filled(16, 16, Color.Lime)
             Assert.True(CountNear(Shown(Button), New Rectangle(2, 2, 76, 26), Color.Lime, 10) >= 200, "icon")
             Button.ButtonStyle = UserDrawnButton.Style.Glass
             Dim Rounded As Color = Shown(Button).GetPixel(1, 1)

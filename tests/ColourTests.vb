@@ -22,21 +22,13 @@ Public Class ColourTests
     End Sub
 
     <Fact>
-    Public Sub SaturationMatrixGreysTintsAndFades()
+    Public Sub SaturationMatrixGreysTintsAndFadesAlpha()
         Dim Identity As ColorMatrix = ColorMatrix_Saturation(1, 0.5!)
         Assert.Equal({1.0!, 0, 0, 1, 0, 0, 1, 0.5!}, {Identity.Matrix00, Identity.Matrix01, Identity.Matrix10, Identity.Matrix11, Identity.Matrix20, Identity.Matrix21, Identity.Matrix22, Identity.Matrix33})
         Dim Tinted As ColorMatrix = ColorMatrix_Saturation(1, 1, Color.FromArgb(255, 128, 0))
         Assert.Equal({1.0!, 128 / 255.0!, 0}, {Tinted.Matrix00, Tinted.Matrix11, Tinted.Matrix22})
-
-        Dim Bmp As New Bitmap(1, 1)
-        Using g As Graphics = Graphics.FromImage(Bmp)
-            Dim Attributes As New ImageAttributes
-            Attributes.SetColorMatrix(ColorMatrix_Saturation(0, 1))
-            Dim Red As New Bitmap(1, 1)
-            Red.SetPixel(0, 0, Color.Red)
-            g.DrawImage(Red, New Rectangle(0, 0, 1, 1), 0, 0, 1, 1, GraphicsUnit.Pixel, Attributes)
-        End Using
-        AssertColor(Color.FromArgb(79, 79, 79), Bmp.GetPixel(0, 0), 1)
+        Dim Grey As ColorMatrix = ColorMatrix_Saturation(0, 1)
+        Assert.Equal({0.3086!, 0.3086!, 0.3086!, 0.6094!, 0.6094!, 0.082!, 0.082!}, {Grey.Matrix00, Grey.Matrix01, Grey.Matrix02, Grey.Matrix10, Grey.Matrix11, Grey.Matrix20, Grey.Matrix22})
     End Sub
 
     <Fact>

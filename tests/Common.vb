@@ -38,11 +38,19 @@ Module Common
     ''' The surface's cached buffer, copied out with RenderSelf.
     ''' </summary>
     Function Buffer(Surface As UserDrawnSurface) As Bitmap
-        Dim Bmp As New Bitmap(Surface.Width, Surface.Height)
+        Return Draw(Surface.Width, Surface.Height, AddressOf Surface.RenderSelf)
+    End Function
+
+    Function Draw(Width As Integer, Height As Integer, Painter As Action(Of Graphics)) As Bitmap
+        Dim Bmp As New Bitmap(Width, Height)
         Using g As Graphics = Graphics.FromImage(Bmp)
-            Surface.RenderSelf(g)
+            Painter(g)
         End Using
         Return Bmp
+    End Function
+
+    Function Filled(Width As Integer, Height As Integer, Colour As Color) As Bitmap
+        Return Draw(Width, Height, Sub(g) g.Clear(Colour))
     End Function
 
     Sub AssertColor(Expected As Color, Actual As Color, Optional Tolerance As Integer = 2)

@@ -19,6 +19,10 @@ Public Class ContainerTests
                                        End Sub
         Using Host As Form = Show(Box)
             AssertColor(Color.Lavender, Buffer(Box).GetPixel(150, 100))
+            Assert.True(Box.CanSelect)
+            Box.BackColor = Color.Pink
+            Pump()
+            AssertColor(Color.Pink, Buffer(Box).GetPixel(150, 100))
             Assert.False(Box.Busy)
             Box.Worker_Start(2, 3)
             Assert.True(Box.Busy)

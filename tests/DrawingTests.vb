@@ -3,14 +3,6 @@ Imports System.Windows.Forms.VisualStyles
 
 Public Class DrawingTests
 
-    Private Shared Function Draw(Width As Integer, Height As Integer, Painter As Action(Of Graphics)) As Bitmap
-        Dim Bmp As New Bitmap(Width, Height)
-        Using g As Graphics = Graphics.FromImage(Bmp)
-            Painter(g)
-        End Using
-        Return Bmp
-    End Function
-
     Private Shared Function Brightness(c As Color) As Integer
         Return CInt(c.R) + c.G + c.B
     End Function
@@ -44,10 +36,7 @@ Public Class DrawingTests
 
     <Fact>
     Public Sub GlassIconDrawsTheIconInTheMiddle()
-        Dim Icon As New Bitmap(8, 8)
-        Using g As Graphics = Graphics.FromImage(Icon)
-            g.Clear(Color.Red)
-        End Using
+        Dim Icon As Bitmap = Filled(8, 8, Color.Red)
         Dim Bounds As New RectangleF(0, 0, 32, 32)
         Dim WithIcon As Bitmap = Draw(32, 32, Sub(g) DrawGlassIcon(g, Bounds, GlassShape.Rectangle, Color.Gray, Color.Transparent, Icon, 0.5!))
         Dim Bare As Bitmap = Draw(32, 32, Sub(g) DrawGlassIcon(g, Bounds, GlassShape.Rectangle, Color.Gray, Color.Transparent, Nothing, 0.5!))
@@ -114,11 +103,7 @@ Public Class DrawingTests
         Assert.All(Inked, Sub(p) Assert.Equal(Normal.GetPixel(p.X, p.Y), Pressed.GetPixel(p.X, p.Y + 1)))
         Assert.InRange(Inked.Max(Function(p) CInt(Text(PushButtonState.Disabled, Nothing).GetPixel(p.X, p.Y).A)), 100, 140)
 
-        Dim Icon As New Bitmap(32, 32)
-        Using g As Graphics = Graphics.FromImage(Icon)
-            g.Clear(Color.Red)
-        End Using
-        Dim WithIcon As Bitmap = Text(PushButtonState.Normal, Icon)
+        Dim WithIcon As Bitmap = Text(PushButtonState.Normal, Filled(32, 32, Color.Red))
         Dim RedColumns As List(Of Integer) = Enumerable.Range(0, 80).Where(Function(x) WithIcon.GetPixel(x, 12) = Color.FromArgb(255, 255, 0, 0)).ToList
         Assert.Equal(24, RedColumns.Count)
         Assert.True(Enumerable.Range(RedColumns.Max + 1, 79 - RedColumns.Max).Any(Function(x) WithIcon.GetPixel(x, 12).A > 200 AndAlso WithIcon.GetPixel(x, 12).R < 60), "text right of the icon")

@@ -6,21 +6,15 @@ Public Class ImageTests
     ''' A 30x30 image of nine 10x10 squares, row by row in the colours of Grid.
     ''' </summary>
     Private Shared Function NinePatch() As Bitmap
-        Dim Bmp As New Bitmap(30, 30)
-        Using g As Graphics = Graphics.FromImage(Bmp)
-            For i As Integer = 0 To 8
-                g.FillRectangle(New SolidBrush(Grid(i)), (i Mod 3) * 10, (i \ 3) * 10, 10, 10)
-            Next
-        End Using
-        Return Bmp
+        Return Draw(30, 30, Sub(g)
+                                For i As Integer = 0 To 8
+                                    g.FillRectangle(New SolidBrush(Grid(i)), (i Mod 3) * 10, (i \ 3) * 10, 10, 10)
+                                Next
+                            End Sub)
     End Function
 
     Private Shared Function Patched(Margins As Padding, Optional Fade As Single = 1) As Bitmap
-        Dim Bmp As New Bitmap(100, 50)
-        Using g As Graphics = Graphics.FromImage(Bmp)
-            Draw9Patch(g, New Rectangle(0, 0, 100, 50), NinePatch(), Margins, Fade)
-        End Using
-        Return Bmp
+        Return Draw(100, 50, Sub(g) Draw9Patch(g, New Rectangle(0, 0, 100, 50), NinePatch(), Margins, Fade))
     End Function
 
     ''' <summary>
@@ -46,10 +40,7 @@ Public Class ImageTests
 
     <Fact>
     Public Sub BoxBlurAveragesTheWindowWithRepeatedEdges()
-        Dim Bmp As New Bitmap(5, 5)
-        Using g As Graphics = Graphics.FromImage(Bmp)
-            g.Clear(Color.Black)
-        End Using
+        Dim Bmp As Bitmap = Filled(5, 5, Color.Black)
         Bmp.SetPixel(2, 2, Color.White)
         Bmp.SetPixel(0, 0, Color.White)
         Assert.Equal(Color.White.ToArgb, BlurImage_Box(Bmp, 1).GetPixel(2, 2).ToArgb)
@@ -63,10 +54,7 @@ Public Class ImageTests
 
     <Fact>
     Public Sub BilinearBlurShrinksAndPadsTheImage()
-        Dim Bmp As New Bitmap(200, 100)
-        Using g As Graphics = Graphics.FromImage(Bmp)
-            g.Clear(Color.Red)
-        End Using
+        Dim Bmp As Bitmap = Filled(200, 100, Color.Red)
         Dim Small As Bitmap = BlurImage_Bilinear(Bmp, 4, True, 1)
         Assert.Equal(New Size(70, 45), Small.Size)
         AssertColor(Color.Red, Small.GetPixel(35, 22), 3)
