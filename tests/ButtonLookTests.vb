@@ -8,6 +8,11 @@ Public Class ButtonLookTests
         Return New UserDrawnButton With {.ButtonStyle = Style, .Text = "Flat", .BackColor = Face, .ForeColor = Color.Black, .AnimateTransitions = False, .Location = New Point(10, 10), .Size = New Size(80, 30)}
     End Function
 
+    ' How much of the white parent shows inside the face: none where a face is drawn.
+    Private Shared Function ParentPixels(Bmp As Bitmap) As Integer
+        Return CountNear(Bmp, New Rectangle(4, 4, 72, 22), Color.White, 3)
+    End Function
+
     <Fact>
     Public Sub EveryStyleDrawsAFaceAndRenderComesAfterIt()
         Dim States As New List(Of PushButtonState)
@@ -27,7 +32,7 @@ Public Class ButtonLookTests
             For Each Button As UserDrawnButton In Buttons
                 Dim Bmp As Bitmap = Shown(Button)
                 Dim Hidden As Boolean = Button.ButtonStyle = UserDrawnButton.Style.FlatTool
-                Assert.Equal(Hidden, CountNear(Bmp, New Rectangle(4, 4, 72, 22), Color.White, 3) > 1000)
+                Assert.Equal(Hidden, ParentPixels(Bmp) > 1000)
                 AssertColor(Color.Red, Bmp.GetPixel(78, 14))
             Next
             AssertColor(Color.Gold, Shown(Buttons(6)).GetPixel(40, 4))
@@ -73,16 +78,16 @@ Public Class ButtonLookTests
         Using Host As Form = Show(Glass, Plastic)
             Glass.Focus()
             Pump()
-            Assert.True(CountNear(Shown(Glass), New Rectangle(4, 4, 72, 22), Color.White, 3) < 100, "focused glass keeps its face")
+            Assert.True(ParentPixels(Shown(Glass)) < 100, "focused glass keeps its face")
             Plastic.Focus()
             Pump()
-            Assert.True(CountNear(Shown(Glass), New Rectangle(4, 4, 72, 22), Color.White, 3) > 1000, "unfocused glass hides its face")
+            Assert.True(ParentPixels(Shown(Glass)) > 1000, "unfocused glass hides its face")
             Dim Focused As Bitmap = Shown(Plastic)
-            Assert.True(CountNear(Focused, New Rectangle(4, 4, 72, 22), Color.White, 3) > 1000, "focus does not bring the plastic face back")
+            Assert.True(ParentPixels(Focused) > 1000, "focus does not bring the plastic face back")
             Plastic.DrawFocus = False
             Assert.NotEqual(Focused.GetPixel(2, 10), Shown(Plastic).GetPixel(2, 10))
             Fire(Plastic, "OnMouseEnter", EventArgs.Empty)
-            Assert.True(CountNear(Shown(Plastic), New Rectangle(4, 4, 72, 22), Color.White, 3) < 100, "hot plastic shows its face")
+            Assert.True(ParentPixels(Shown(Plastic)) < 100, "hot plastic shows its face")
         End Using
     End Sub
 
