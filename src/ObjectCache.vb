@@ -55,10 +55,13 @@ Public Class ObjectCache
     ''' Removes an object from the cache.
     ''' </summary>
     Public Sub DiscardObject(ByVal KeyName As String)
-        ' Discarding a key that is not cached does nothing.
-        If hshCache.Contains(KeyName) = True Then
-            hshCache.Remove(KeyName)
-        End If
+        ' Discarding a key that is not cached does nothing. The lock keeps this removal from
+        ' running while GetObject writes to the table on another thread.
+        SyncLock Me
+            If hshCache.Contains(KeyName) = True Then
+                hshCache.Remove(KeyName)
+            End If
+        End SyncLock
     End Sub
 #End Region
 
@@ -69,23 +72,27 @@ Public Class ObjectCache
     Public Function GetObject(ByVal KeyName As String) As Object
         Dim Obj As Object = Nothing
 
-        If hshCache.Contains(KeyName) = True Then
-            Obj = hshCache(KeyName)
-        Else
-            ' Obj starts as Nothing, so it stays Nothing unless a handler assigns it.
-            RaiseEvent RequestObjectCreation(KeyName, Obj)
-
-            ' A Nothing result that is not cached leaves the key absent, so the next call for
-            ' it raises the event again.
-            If IsNothing(Obj) = True And boolCacheNothingObjects = False Then
-                If boolThrowErrorOnInvalidKey = True Then
-                    Throw New Exception("Missing Key: " & KeyName)
-                End If
+        ' One caller at a time checks, creates and adds, so two threads asking for the same missing
+        ' key raise the event once and get the same object.
+        SyncLock Me
+            If hshCache.Contains(KeyName) = True Then
+                Obj = hshCache(KeyName)
             Else
-                ' Stores the new object so later calls for this key are served from the table.
-                hshCache.Add(KeyName, Obj)
+                ' Obj starts as Nothing, so it stays Nothing unless a handler assigns it.
+                RaiseEvent RequestObjectCreation(KeyName, Obj)
+
+                ' A Nothing result that is not cached leaves the key absent, so the next call for
+                ' it raises the event again.
+                If IsNothing(Obj) = True And boolCacheNothingObjects = False Then
+                    If boolThrowErrorOnInvalidKey = True Then
+                        Throw New Exception("Missing Key: " & KeyName)
+                    End If
+                Else
+                    ' Stores the new object so later calls for this key are served from the table.
+                    hshCache.Add(KeyName, Obj)
+                End If
             End If
-        End If
+        End SyncLock
 
         Return Obj
     End Function

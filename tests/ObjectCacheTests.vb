@@ -22,6 +22,16 @@ Public Class ObjectCacheTests
         Cache.ClearCachedObjects()
         Assert.Equal(0L, Cache.ObjectCount)
         Assert.Equal("b4", Cache.GetObject("b"))
+
+        ' Two threads asking for the same missing key get one object.
+        Dim SharedCache As New ObjectCache()
+        AddHandler SharedCache.RequestObjectCreation, Sub(Key As String, ByRef Obj As Object)
+                                                          Threading.Thread.Sleep(100)
+                                                          Obj = New Object
+                                                      End Sub
+        Dim Callers As Threading.Tasks.Task(Of Object)() = {Threading.Tasks.Task.Run(Function() SharedCache.GetObject("k")), Threading.Tasks.Task.Run(Function() SharedCache.GetObject("k"))}
+        Assert.Same(Callers(0).Result, Callers(1).Result)
+        Assert.Equal(1L, SharedCache.ObjectCount)
     End Sub
 
     <Fact>
