@@ -63,7 +63,9 @@ Public Class UserDrawnSurface
         context.MaximumBuffer = New Size(Width + 1, Height + 1)
         ' This first buffer matches the size at construction; Resize replaces it once the control
         ' gets its real size.
-        grafx = context.Allocate(Me.CreateGraphics, New Rectangle(0, 0, Width, Height))
+        Using Target As System.Drawing.Graphics = Me.CreateGraphics
+            grafx = context.Allocate(Target, New Rectangle(0, 0, Width, Height))
+        End Using
     End Sub
 
 
@@ -86,6 +88,9 @@ Public Class UserDrawnSurface
             'Resize cannot happen until any previous call has completed
             boolResizing = True
             Try
+                ' The old buffer is released first, so its memory is freed and the context can
+                ' give its own buffer to the new one.
+                If Me.grafx IsNot Nothing Then Me.grafx.Dispose()
                 If Width > 0 AndAlso Height > 0 Then
                     If context Is Nothing Then
                         context = BufferedGraphicsManager.Current
@@ -93,7 +98,9 @@ Public Class UserDrawnSurface
                     'Create a new maximum buffer
                     context.MaximumBuffer = New Size(Width, Height)
                     'Create a new graphics buffer to be the right size
-                    grafx = context.Allocate(Me.CreateGraphics, New Rectangle(0, 0, Width, Height))
+                    Using Target As System.Drawing.Graphics = Me.CreateGraphics
+                        grafx = context.Allocate(Target, New Rectangle(0, 0, Width, Height))
+                    End Using
                 Else
                     context = Nothing
                 End If
@@ -136,9 +143,13 @@ Public Class UserDrawnSurface
                 ' gets a faint white border, while white sums to 765 and gets a faint black one.
                 Dim Total As Long = CType(Me.BackColor.R, Long) + CType(Me.BackColor.G, Long) + CType(Me.BackColor.B, Long)
                 If Total < 100 Then
-                    graphic.Graphics.DrawRectangle(New Pen(Color.FromArgb(50, 255, 255, 255)), 0, 0, Me.Width - 1, Me.Height - 1)
+                    Using Border As New Pen(Color.FromArgb(50, 255, 255, 255))
+                        graphic.Graphics.DrawRectangle(Border, 0, 0, Me.Width - 1, Me.Height - 1)
+                    End Using
                 Else
-                    graphic.Graphics.DrawRectangle(New Pen(Color.FromArgb(50, 0, 0, 0)), 0, 0, Me.Width - 1, Me.Height - 1)
+                    Using Border As New Pen(Color.FromArgb(50, 0, 0, 0))
+                        graphic.Graphics.DrawRectangle(Border, 0, 0, Me.Width - 1, Me.Height - 1)
+                    End Using
                 End If
             End If
             'Attempt to draw - handle the exception to prevent a screen of death at runtime
@@ -321,7 +332,10 @@ Public Class UserDrawnSurface
                     ' Removes the 13-character prefix so only the rest of the message is shown.
                     Message = Message.Substring(13)
                 End If
-                .DrawString(Message, New Drawing.Font("Microsoft Sans Serif", 6, FontStyle.Regular), Brushes.DarkRed, New RectangleF(0, 0, Width, Height), Front)
+                Using ErrorFont As New Drawing.Font("Microsoft Sans Serif", 6, FontStyle.Regular)
+                    .DrawString(Message, ErrorFont, Brushes.DarkRed, New RectangleF(0, 0, Width, Height), Front)
+                End Using
+                Front.Dispose()
             End With
         Catch
             'Ignore any errors with drawing errors as it's getting a bit silly by this point!
@@ -374,17 +388,19 @@ Public Class UserDrawnSurface
         ' The first frame, with no earlier tick, sleeps the full frame time.
         If Sleep > 0 Then Threading.Thread.Sleep(Sleep)
         'The thread has slept, fire a repeated render request
-        If rRepeatedInvoke = Nothing Then
+        ' The region is taken and cleared before the request is posted, so a region that the next
+        ' paint sets for the frame after it is not wiped here.
+        Dim rRegion As Rectangle = rRepeatedInvoke
+        rRepeatedInvoke = Nothing
+        If rRegion = Nothing Then
             'Invalidating buffer will call Me.Invalidate() which will invoke some back and forth
             ' but should result in the OnPaint event being called again.
             InvalidateBuffer(False)
         Else
             ' Neither call redraws here; both go through BeginInvoke to the UI thread, whose paint
             ' then schedules the following frame.
-            InvalidateBuffer(rRepeatedInvoke, False)
+            InvalidateBuffer(rRegion, False)
         End If
-        ' Cleared after use so a region set for one frame does not carry over to the next.
-        rRepeatedInvoke = Nothing
         'Culminate to repeatedly call the Thread Process procedure for the UserDrawnControl.OnPaint()
     End Sub
 

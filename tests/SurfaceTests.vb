@@ -53,7 +53,9 @@ Public Class SurfaceTests
             AssertColor(Color.Red, Shown(Surface).GetPixel(5, 5))
             AssertColor(Color.Blue, Buffer(Surface).GetPixel(30, 20))
 
+            Dim OldBuffer As Graphics = Surface.Graphics
             Surface.Size = New Size(90, 70)
+            Assert.ThrowsAny(Of Exception)(Sub() OldBuffer.Clear(Color.Red))
             Surface.Refresh()
             Assert.Equal(New RectangleF(0, 0, 90, 70), Clips(Clips.Count - 1))
             AssertColor(Color.Blue, Buffer(Surface).GetPixel(85, 65))
