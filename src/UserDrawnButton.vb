@@ -195,6 +195,7 @@ Public Class UserDrawnButton
 
         'Draw control surface based on state
         DrawButtonState(Graphics, CInt(Content(0)), CBool(Content(1)))
+        Graphics.Dispose()
 
         'Return output
         Obj = Bmp
@@ -539,12 +540,14 @@ Public Class UserDrawnButton
         If boolDrawFocus Then
             SetButtonFocus(True)
         End If
+        MyBase.OnGotFocus(e)
     End Sub
 
     Protected Overrides Sub OnLostFocus(e As System.EventArgs)
         If boolDrawFocus Then
             SetButtonFocus(False)
         End If
+        MyBase.OnLostFocus(e)
     End Sub
 
     Private Sub ctlUserDrawnButton_BackColorChanged(sender As Object, e As System.EventArgs) Handles MyBase.BackColorChanged
@@ -1013,6 +1016,7 @@ Public Class UserDrawnButton
                     ' The new image is fetched for Me.Focused, the same key the final frame uses,
                     ' so the fade ends on exactly that image.
                     Graphics.DrawImage(GetButtonImage(udtCurrentState, Me.Focused), New Rectangle(0, 0, Width, Height), 0, 0, Width, Height, GraphicsUnit.Pixel, imaAttributes)
+                    imaAttributes.Dispose()
                 End If
 
             End If
@@ -1030,6 +1034,7 @@ Public Class UserDrawnButton
             RenderAgain = RenderAgain OrElse sglValue < 1.0!
 
         Catch ex As Exception
+            If BugStop_ShowError(ex) Then DrawError(Graphics, ex.Message)
         End Try
     End Sub
 
@@ -1064,7 +1069,7 @@ Public Class UserDrawnButton
     End Sub
 
     ''' <summary>
-    ''' Clear all cached images and force a redraw. A redraw will not be initiated until the next PAINT event. This could cause a delay.
+    ''' Clear all cached images and force a redraw. Unless InvalideateImmediatly is True, a redraw will not be initiated until the next PAINT event. This could cause a delay.
     ''' </summary>
     Public Sub ClearCachedRenders(Optional ByVal InvalideateImmediatly As Boolean = False, Optional ByVal Fade As Boolean = False)
 
@@ -1085,7 +1090,7 @@ Public Class UserDrawnButton
         ' Clearing boolCachedImage together with the cache means no snapshot can be taken until
         ' the next paint draws a new image.
         objCache.ClearCachedObjects()
-        InvalidateBuffer(False)
+        InvalidateBuffer(InvalideateImmediatly)
 
     End Sub
 

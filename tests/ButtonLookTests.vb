@@ -75,12 +75,16 @@ Public Class ButtonLookTests
         Plastic.Location = New Point(10, 50)
         Glass.HideNormal = True
         Plastic.HideNormal = True
+        Dim FocusEvents As New List(Of String)
+        AddHandler Glass.GotFocus, Sub(Sender As Object, e As EventArgs) FocusEvents.Add("Got")
+        AddHandler Glass.LostFocus, Sub(Sender As Object, e As EventArgs) FocusEvents.Add("Lost")
         Using Host As Form = Show(Glass, Plastic)
             Glass.Focus()
             Pump()
             Assert.True(ParentPixels(Shown(Glass)) < 100, "focused glass keeps its face")
             Plastic.Focus()
             Pump()
+            Assert.Equal({"Got", "Lost"}, FocusEvents.ToArray)
             Assert.True(ParentPixels(Shown(Glass)) > 1000, "unfocused glass hides its face")
             Dim Focused As Bitmap = Shown(Plastic)
             Assert.True(ParentPixels(Focused) > 1000, "focus does not bring the plastic face back")
