@@ -29,7 +29,9 @@ Public Class UserDrawnContainer
         Graphics.Clear(BackColor)
         If Me.DesignMode() Then
             'Draw some design rectangle
-            Graphics.DrawRectangle(New Pen(Color_Fade(System.Drawing.Color.Black, 0.5)), 0, 0, Width - 1, Height - 1)
+            Using Border As New Pen(Color_Fade(System.Drawing.Color.Black, 0.5))
+                Graphics.DrawRectangle(Border, 0, 0, Width - 1, Height - 1)
+            End Using
         End If
     End Sub
 
@@ -140,11 +142,14 @@ Public Class UserDrawnContainer
         If Worker IsNot Nothing AndAlso Worker.IsBusy AndAlso (Worker.CancellationPending = False) Then
             'Make the cancellation request
             Worker.CancelAsync()
+            ' The fields are read once, since the worker thread clears them when it finishes.
+            Dim Work As WorkUnit = objWork
+            Dim Thread As System.Threading.Thread = thdWorker
             'Quickly set the cancel flag in an attempt to get the work to stop asap
-            If objWork IsNot Nothing Then objWork.Cancel = True
+            If Work IsNot Nothing Then Work.Cancel = True
             'If I = kill, try to abort the worker thread
-            If Kill AndAlso (thdWorker IsNot Nothing) AndAlso thdWorker.IsAlive Then
-                Try : thdWorker.Abort()
+            If Kill AndAlso (Thread IsNot Nothing) AndAlso Thread.IsAlive Then
+                Try : Thread.Abort()
                 Catch ex As Exception
                     'Cannot abort? :O
                 End Try
