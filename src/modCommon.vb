@@ -633,11 +633,11 @@ Public Module modCommon
 
     ''' <summary>
     ''' Private overload shared by both window messages in this module: the Boolean wParam carries
-    ''' the WM_SETREDRAW flag or the EM_FORMATRANGE render flag, and the Integer lParam carries 0 or
-    ''' the address of the marshalled FORMATRANGE block.
+    ''' the WM_SETREDRAW flag or the EM_FORMATRANGE render flag, and the pointer-sized lParam carries 0
+    ''' or the address of the marshalled FORMATRANGE block.
     ''' </summary>
     <DllImport("user32.dll")>
-    Private Function SendMessage(hWnd As IntPtr, wMsg As Integer, wParam As Boolean, lParam As Integer) As Integer
+    Private Function SendMessage(hWnd As IntPtr, wMsg As Integer, wParam As Boolean, lParam As IntPtr) As Integer
     End Function
 
 
@@ -882,7 +882,9 @@ Public Module modCommon
                 TargetBounds.Height = Math.Min(TargetBounds.Height, c.Height)
                 ' Paints the control's BackColor first so the text is rendered onto an opaque
                 ' background.
-                g.FillRectangle(New SolidBrush(c.BackColor), TargetBounds)
+                Using BackBrush As New SolidBrush(c.BackColor)
+                    g.FillRectangle(BackBrush, TargetBounds)
+                End Using
                 ' Taken after the fill because all GDI+ drawing on g must be done before its HDC
                 ' is held; this one HDC serves as both render and measuring target below.
                 hDC = g.GetHdc
@@ -947,7 +949,7 @@ Public Module modCommon
                 ' used.
                 lParam = Marshal.AllocCoTaskMem(Marshal.SizeOf(FormatRange))
                 Marshal.StructureToPtr(FormatRange, lParam, False)
-                SendMessage(c.Handle, EM_FORMATRANGE, CBool(wParam), lParam.ToInt32)
+                SendMessage(c.Handle, EM_FORMATRANGE, CBool(wParam), lParam)
                 Marshal.FreeCoTaskMem(lParam)
 
                 ' Hands the HDC back before DrawToBitmap writes into the same bitmap and before
@@ -1014,6 +1016,7 @@ Public Module modCommon
             End If
             ' Completes pending drawing before the bitmap is handed back.
             .Flush()
+            .Dispose()
         End With
         Return Result
     End Function
@@ -1116,12 +1119,17 @@ Public Module modCommon
                 Dim NewColorMatrix As ColorMatrix = ColorMatrix_Saturation(Saturation, 1)
                 IA.SetColorMatrix(NewColorMatrix)
                 .DrawImage(PaddedTexture, New Rectangle(0, 0, NewTexture.Width, NewTexture.Height), Padding_Left, Padding_Top, PaddedTexture.Width - Padding_Left * 2, PaddedTexture.Height - Padding_Top * 2, GraphicsUnit.Pixel, IA)
+                IA.Dispose()
             End If
             .Flush()
+            .Dispose()
         End With
+        PaddedTexture.Dispose()
         ' The reduced image gets its own 10-pixel repeated-edge border, so 50×25 is returned as
         ' 70×45.
-        Return GetPaddedTexture(NewTexture, 10, 10, True)
+        Dim Result As Bitmap = GetPaddedTexture(NewTexture, 10, 10, True)
+        NewTexture.Dispose()
+        Return Result
     End Function
 
     ''' <summary>
@@ -1232,9 +1240,9 @@ Public Module modCommon
                 TextFormat.Alignment = StringAlignment.Center
                 TextFormat.LineAlignment = StringAlignment.Center
                 If ShowHotkeyPrefix Then
-                    TextFormat.HotkeyPrefix = HotkeyPrefix.Hide
-                Else
                     TextFormat.HotkeyPrefix = HotkeyPrefix.Show
+                Else
+                    TextFormat.HotkeyPrefix = HotkeyPrefix.Hide
                 End If
 
                 Dim TextBounds As Rectangle
@@ -1282,6 +1290,9 @@ Public Module modCommon
                 End If
                 .DrawString(Text, Font, TextBrush, TextBounds, TextFormat)
             End With
+            TextBrush.Dispose()
+            If ShadowBrush IsNot Nothing Then ShadowBrush.Dispose()
+            TextFormat.Dispose()
         End If
     End Sub
 
