@@ -21,8 +21,8 @@ Public Class UserDrawnContainer
         TabStop = True
     End Sub
 
-    'A private method to draw the button
-    Private Sub ctlUserDrawnButton_Render(ByVal Sender As Object, ByVal Graphics As System.Drawing.Graphics, ByVal ClipBounds As System.Drawing.RectangleF, _
+    'A private method to draw the container
+    Private Sub ctlUserDrawnContainer_Render(ByVal Sender As Object, ByVal Graphics As System.Drawing.Graphics, ByVal ClipBounds As System.Drawing.RectangleF, _
                     ByRef RenderAgain As Boolean) Handles Me.Render
         ' The whole buffer is cleared, not only ClipBounds, so every frame starts from BackColor;
         ' a BackColor change therefore needs the full buffer redraw below.
