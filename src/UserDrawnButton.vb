@@ -579,16 +579,16 @@ Public Class UserDrawnButton
     End Sub
 
     Private Sub ctlUserDrawnButton_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
-        ' Only Space presses the button. The flag named boolShiftDown is set only for the first
-        ' press, while no mouse button is held and the control is enabled, so key auto-repeat does
-        ' not raise ButtonDown again.
-        Dim boolShiftDown As Boolean
+        ' Only Space presses the button. boolSpaceDown is set only for the first press, while no
+        ' mouse button is held and the control is enabled, so key auto-repeat does not raise
+        ' ButtonDown again.
+        Dim boolSpaceDown As Boolean
         If e.KeyValue = System.Windows.Forms.Keys.Space Then
-            If boolLeftMouseDown = False AndAlso boolRightMouseDown = False AndAlso boolKeyDown = False AndAlso Me.Enabled Then boolShiftDown = True
+            If boolLeftMouseDown = False AndAlso boolRightMouseDown = False AndAlso boolKeyDown = False AndAlso Me.Enabled Then boolSpaceDown = True
             boolKeyDown = True
             UpdateButtonState()
         End If
-        If boolShiftDown Then RaiseEvent ButtonDown(Me)
+        If boolSpaceDown Then RaiseEvent ButtonDown(Me)
     End Sub
 
     Private Sub ctlUserDrawnButton_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles MyBase.KeyPress
