@@ -594,7 +594,7 @@ Public Class UserDrawnButton
     Private Sub ctlUserDrawnButton_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles MyBase.KeyPress
         ' Enter clicks at once on the key press, with no Pressed state and no ButtonDown or
         ' ButtonUp.
-        If Asc(e.KeyChar) = 13 AndAlso Me.Enabled Then FireClickEvent()
+        If e.KeyChar = ControlChars.Cr AndAlso Me.Enabled Then FireClickEvent()
     End Sub
 
     Private Sub ctlUserDrawnButton_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyUp

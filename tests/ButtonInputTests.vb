@@ -69,7 +69,7 @@ Public Class ButtonInputTests
             Assert.Equal({"Down", "Click", "Up"}, Events.ToArray)
 
             Events.Clear()
-            Fire(Button, "OnKeyPress", New KeyPressEventArgs(ChrW(13)))
+            Fire(Button, "OnKeyPress", New KeyPressEventArgs(ControlChars.Cr))
             Fire(Button, "OnKeyPress", New KeyPressEventArgs("a"c))
             Assert.Equal({"Click"}, Events.ToArray)
         End Using
@@ -89,7 +89,7 @@ Public Class ButtonInputTests
             Fire(Button, "OnMouseUp", Mouse(MouseButtons.Right))
             Fire(Button, "OnKeyDown", New KeyEventArgs(Keys.Space))
             Fire(Button, "OnKeyUp", New KeyEventArgs(Keys.Space))
-            Fire(Button, "OnKeyPress", New KeyPressEventArgs(ChrW(13)))
+            Fire(Button, "OnKeyPress", New KeyPressEventArgs(ControlChars.Cr))
             Assert.Empty(Events)
             Assert.Equal(PushButtonState.Disabled, Button.ButtonState)
             Button.Enabled = True
