@@ -891,12 +891,11 @@ Public Module modCommon
                 CharRange.cpMin = 0
                 ' The range covers the whole text, 0 to Length; a single EM_FORMATRANGE call lays
                 ' out only what fits inside the page rectangle.
-                CharRange.cpMax = DirectCast(c, RichTextBox).Text.Length
+                CharRange.cpMax = c.Text.Length
 
                 Dim TwipsPerPixel As Single
                 Dim rcText, rcPage As STRUCT_RECT
                 Dim FormatRange As STRUCT_FORMATRANGE
-                Dim wParam As Integer
                 Dim lParam As IntPtr
 
                 With DirectCast(c, RichTextBox)
@@ -941,15 +940,14 @@ Public Module modCommon
                 FormatRange.rc = rcText
                 FormatRange.rcPage = rcPage
 
-                ' A non-zero wParam tells the control to render, not just measure.
-                wParam = 1
                 ' The structure is copied into unmanaged memory for the call; SendMessage returns
                 ' only after the control has processed it, so the block can be freed straight
                 ' after. The return value, the index after the last character that fit, is not
                 ' used.
                 lParam = Marshal.AllocCoTaskMem(Marshal.SizeOf(FormatRange))
                 Marshal.StructureToPtr(FormatRange, lParam, False)
-                SendMessage(c.Handle, EM_FORMATRANGE, CBool(wParam), lParam)
+                ' A True wParam tells the control to render, not just measure.
+                SendMessage(c.Handle, EM_FORMATRANGE, True, lParam)
                 Marshal.FreeCoTaskMem(lParam)
 
                 ' Hands the HDC back before DrawToBitmap writes into the same bitmap and before
